@@ -104,7 +104,7 @@ Public Class ImageResize
     Public Function GenerateThumbNail(ByVal sPhysicalPath_orig As String, ByVal sPhysicalPath_thumb As String, ByVal sOrgFileName As String, ByVal sThumbNailFileName As String, ByVal oFormat As System.Drawing.Imaging.ImageFormat, Optional ByVal rotateClockwise As Boolean = False, Optional ByVal rotateCounterClockwise As Boolean = False, Optional ByVal rotateFlipVertical As Boolean = False) As Boolean
         ' FromFile sits outside the Try, so a missing or unreadable original throws to the caller
         ' instead of returning False. The file stays locked until img is disposed.
-        Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(sPhysicalPath_orig & "\" & sOrgFileName)
+        Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(IO.Path.Combine(sPhysicalPath_orig, sOrgFileName))
         Try
             'check for image rotation
             If rotateFlipVertical = True Then
@@ -147,7 +147,7 @@ Public Class ImageResize
             If Me.bWatermark = True Then OverlayImage(newImg)
 
             '600 - save and dispose
-            newImg.Save(sPhysicalPath_thumb & "\" & sThumbNailFileName, oFormat)
+            newImg.Save(IO.Path.Combine(sPhysicalPath_thumb, sThumbNailFileName), oFormat)
             newImg.Dispose()
             newImg = Nothing
             img.Dispose()
@@ -165,7 +165,7 @@ Public Class ImageResize
                     ' This fallback draws no watermark and uses ThumbNailSize as it stands,
                     ' including a height written back above.
                     thumbnail = img.GetThumbnailImage(Me.ThumbNailSize.Width, Me.ThumbNailSize.Height, Nothing, Nothing)
-                    thumbnail.Save(sPhysicalPath_thumb & "\" & sThumbNailFileName, oFormat)
+                    thumbnail.Save(IO.Path.Combine(sPhysicalPath_thumb, sThumbNailFileName), oFormat)
                     Return True
                 Catch ex2 As Exception
                     HttpContext.Current.Trace.Warn("GenerateThumbNail", "Error2: " & ex.Message & "; file=" & sOrgFileName & "; " & ex.StackTrace)
@@ -293,10 +293,10 @@ Public Class ImageResize
     Public Shared Function rotateImage(ByVal full_imagename As String, Optional ByVal rotate_clockwise As Boolean = True, Optional ByVal rotate_flipVertical As Boolean = False) As Boolean
         Dim bOK As Boolean = False
         If Len(full_imagename) > 0 Then
-            ' Normalises forward slashes and doubled backslashes to single backslashes before the
-            ' existence check.
-            full_imagename = Replace(full_imagename, "/", "\")
-            full_imagename = Replace(full_imagename, "\\", "\")
+            ' Normalises forward slashes and backslashes, doubled or not, to single directory
+            ' separators of this system before the existence check.
+            full_imagename = Replace(Replace(full_imagename, "/", "\"), "\", IO.Path.DirectorySeparatorChar)
+            full_imagename = Replace(full_imagename, IO.Path.DirectorySeparatorChar & IO.Path.DirectorySeparatorChar, IO.Path.DirectorySeparatorChar)
         End If
         Dim image_info As New IO.FileInfo(full_imagename)
         If image_info.Exists Then

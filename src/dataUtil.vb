@@ -381,7 +381,7 @@ Public Class DataUtil
     Private Function IsCurrency(ByVal value As Object) As Boolean
         IsCurrency = False
         Try
-            Dim val As Double = [Double].Parse(value.ToString(), Globalization.NumberStyles.AllowDecimalPoint)
+            Dim val As Double = [Double].Parse(value.ToString(), System.Globalization.NumberStyles.AllowDecimalPoint)
             IsCurrency = True
         Catch
         End Try
@@ -442,7 +442,7 @@ Public Class DataUtil
         Dim aTo As String()
         Dim i As Integer
         Dim smtpLoc As String
-        Dim myMail As New Mail.SmtpClient
+        Dim myMail As New Net.Mail.SmtpClient
 
         SendMailBCC = False
 
@@ -453,7 +453,7 @@ Public Class DataUtil
         End If
 
         Try
-            mObj.From = New Mail.MailAddress(strFrom)
+            mObj.From = New Net.Mail.MailAddress(strFrom)
 
             ' build array of sendto addresses and add to Mail object
             If InStr(strTo, ";") <> 0 Then
@@ -518,13 +518,13 @@ Public Class DataUtil
         Dim aTo As String()
         Dim i As Integer
         Dim smtpLoc As String
-        Dim myMail As Mail.SmtpClient
+        Dim myMail As Net.Mail.SmtpClient
         Dim context As HttpContext
 
 
         SendMail = False
 
-        mObj.From = New Mail.MailAddress(strFrom)
+        mObj.From = New Net.Mail.MailAddress(strFrom)
 
         ' build array of sendto addresses and add to Mail object
         If InStr(strTo, ";") <> 0 Then
@@ -541,7 +541,7 @@ Public Class DataUtil
 
         ' set up email client using the web.config file
         context = HttpContext.Current
-        myMail = New Mail.SmtpClient
+        myMail = New Net.Mail.SmtpClient
         smtpLoc = System.Configuration.ConfigurationManager.AppSettings("SMTPIP")
         If smtpLoc = "" Then smtpLoc = "localhost"
         myMail.Host = smtpLoc
@@ -760,7 +760,7 @@ Public Class DataUtil
     End Function
     Public Function GetDataReader(ByVal strQry As String, Optional ByRef strError As String = "") As SqlDataReader
         Try
-            Return ExecuteDataReader(strQry, strError)
+            Return ExecuteDataReader(strQry, "", strError)
         Catch ex As Exception
             strError += " EXCEPTION: " & ex.ToString
             Return Nothing
