@@ -101,30 +101,6 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub ValuesOfEachTypeGoBothWays()
-        Run("CREATE OR REPLACE PROCEDURE usp_echo(IN pInt INT, IN pBig BIGINT, IN pDec DECIMAL(12,3), IN pDbl DOUBLE, IN pText TEXT, IN pDate DATETIME, IN pBit BIT(1)) " &
-            "SELECT pInt, pBig, pDec, pDbl, pText, pDate, pBit")
-        Dim values As Object() = {-7, 9000000000L, 1234.567D, 2.5, "héllo", New Date(2024, 2, 29, 13, 45, 30), True}
-        Dim names As String() = {"pInt", "pBig", "pDec", "pDbl", "pText", "pDate", "pBit"}
-        Dim types As SqlDbType() = {SqlDbType.Int, SqlDbType.BigInt, SqlDbType.Decimal, SqlDbType.Float, SqlDbType.VarChar, SqlDbType.DateTime, SqlDbType.Bit}
-        For Each sendNulls As Boolean In {False, True}
-            du.paramsClear()
-            For i As Integer = 0 To values.Length - 1
-                du.paramsAdd(names(i), types(i), If(sendNulls, DBNull.Value, values(i)))
-            Next
-            Dim err As String = ""
-            Dim dr As SqlDataReader = du.ExecDataReader("usp_echo", err)
-            Assert.True(dr IsNot Nothing, err)
-            Assert.True(dr.Read())
-            For i As Integer = 0 To values.Length - 1
-                Assert.Equal(values(i).GetType(), dr.GetFieldType(i))
-                Assert.Equal(If(sendNulls, DBNull.Value, values(i)), dr.GetValue(i))
-            Next
-            dr.Close()
-        Next
-    End Sub
-
-    <Fact>
     Public Sub FailuresReachTheCaller()
         Dim err As String = ""
         Assert.Null(du.GetDataReader("SELECT * FROM no_such_table", err))

@@ -8,11 +8,22 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class ExampleTests
     Private Shared ReadOnly Site As New Uri("http://127.0.0.1:8080/Default.aspx")
-    Private Shared ReadOnly Uploads As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "upload"))
 
     Public Sub New()
         Hosted()
     End Sub
+
+    Private Shared Function Served(ByVal path As String) As HttpResponseMessage
+        Using client As New HttpClient()
+            Return client.GetAsync(New Uri(Site, path)).Result
+        End Using
+    End Function
+
+    Private Shared Function ServedImageSize(ByVal path As String) As Size
+        Using img As Image = Image.FromStream(Served(path).Content.ReadAsStreamAsync().Result)
+            Return img.Size
+        End Using
+    End Function
 
     Private Shared Function Upload(ByVal fileName As String, ByVal content As Byte()) As String
         Using client As New HttpClient()
@@ -36,10 +47,8 @@ Public Class ExampleTests
         Dim saved As String = "my_photo_" & stamp & ".jpg"
         Assert.Contains("/upload/thumbnails/" & saved, page)
         Assert.Contains("Original width: 300 px", page)
-        Assert.Equal(300, Formatting.ImageWidth(Path.Combine(Uploads, saved)))
-        Using thumb As Image = Image.FromFile(Path.Combine(Uploads, "thumbnails", saved))
-            Assert.Equal(New Size(150, 100), thumb.Size)
-        End Using
+        Assert.Equal(New Size(300, 200), ServedImageSize("/upload/" & saved))
+        Assert.Equal(New Size(150, 100), ServedImageSize("/upload/thumbnails/" & saved))
         Dim logs As DataSet = New DataUtil().GetDataSetQry("SELECT location FROM Logs WHERE issue = 'uploaded " & saved & "'", "logs")
         Assert.Equal("/Default.aspx", logs.Tables("logs").Rows(0)("location"))
     End Sub
@@ -48,6 +57,6 @@ Public Class ExampleTests
     Public Sub UploadOfTextIsRefused()
         Dim page As String = Upload("notes.txt", System.Text.Encoding.ASCII.GetBytes("no image"))
         Assert.Contains("Unable to upload the file", page)
-        Assert.False(File.Exists(Path.Combine(Uploads, "notes.txt")))
+        Assert.Equal(Net.HttpStatusCode.NotFound, Served("/upload/notes.txt").StatusCode)
     End Sub
 End Class
