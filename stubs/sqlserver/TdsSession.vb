@@ -44,6 +44,8 @@ Public Class TdsSession
                 End Select
             Loop
         Catch ex As IOException
+        Catch ex As Exception
+            Console.WriteLine("connection dropped: " & ex.ToString())
         Finally
             If db IsNot Nothing Then db.Dispose()
             client.Close()
