@@ -9,7 +9,6 @@ Public Class DatabaseTests
     Private ReadOnly du As New DataUtil
 
     Public Sub New()
-        Hosted()
         NewContext()
         Run("DROP TABLE IF EXISTS people")
         Run("CREATE TABLE people (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50) NOT NULL, age INT)")

@@ -7,7 +7,6 @@ Public Class MailTests
     Private Const MailDir As String = "/tmp/welraria-mail/new"
 
     Public Sub New()
-        Hosted()
         NewContext()
     End Sub
 

@@ -44,8 +44,15 @@ Public Class TdsWriter
         body.BVarChar("stub")
         body.BVarChar("")
         body.Write(1)
+        Token(&HAA, body)
+    End Sub
+
+    ''' <summary>
+    ''' A token whose body is preceded by its length in bytes.
+    ''' </summary>
+    Public Sub Token(ByVal type As Byte, ByVal body As TdsWriter)
         Dim bytes As Byte() = body.ToArray()
-        Write(CByte(&HAA))
+        Write(type)
         Write(CUShort(bytes.Length))
         Write(bytes)
     End Sub

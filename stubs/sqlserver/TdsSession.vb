@@ -131,18 +131,14 @@ Public Class TdsSession
         collation.Write(CByte(5))
         collation.Write(TdsWriter.Collation)
         collation.Write(CByte(0))
-        reply.Write(CByte(&HE3))
-        reply.Write(CUShort(collation.ToArray().Length))
-        reply.Write(collation.ToArray())
+        reply.Token(&HE3, collation)
 
         Dim ack As New TdsWriter()
         ack.Write(CByte(1))
         ack.Write(New Byte() {&H74, 0, 0, 4})
         ack.BVarChar("Microsoft SQL Server")
         ack.Write(New Byte() {15, 0, 7, &HD0})
-        reply.Write(CByte(&HAD))
-        reply.Write(CUShort(ack.ToArray().Length))
-        reply.Write(ack.ToArray())
+        reply.Token(&HAD, ack)
 
         EnvChange(reply, 4, packetSize.ToString(), "4096")
         reply.Done(TokenDone, DoneFinal, 0, 0)
@@ -187,7 +183,7 @@ Public Class TdsSession
         Else
             name = request.UnicodeText(nameLength)
         End If
-        name = name.Split("."c).Last().Trim("["c, "]"c)
+        name = Unquoted(name)
         request.ReadUInt16()
 
         Dim reply As New TdsWriter()
@@ -311,19 +307,24 @@ Public Class TdsSession
     Private Function ToMariaDb(ByVal sql As String) As String
         Dim m As Match = Regex.Match(sql, "^\s*(?:exec(?:ute)?\s+)?([\w\.\[\]]+)\s*(.*?)[\s;]*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If Not m.Success Then Return sql
-        Dim name As String = m.Groups(1).Value.Split("."c).Last().Trim("["c, "]"c)
+        Dim name As String = Unquoted(m.Groups(1).Value)
         Dim lookup As New MySqlCommand("SELECT COUNT(*) FROM information_schema.ROUTINES WHERE ROUTINE_SCHEMA = DATABASE() AND ROUTINE_TYPE = 'PROCEDURE' AND ROUTINE_NAME = @name", db)
         lookup.Parameters.AddWithValue("@name", name)
         If Convert.ToInt32(lookup.ExecuteScalar()) = 0 Then Return sql
         Return "CALL " & name & "(" & m.Groups(2).Value & ")"
     End Function
 
+    ' "[dbo].[usp_x]" and "usp_x" both name the procedure usp_x.
+    Private Shared Function Unquoted(ByVal name As String) As String
+        Return name.Split("."c).Last().Trim("["c, "]"c)
+    End Function
+
     ' What SqlCommandBuilder.DeriveParameters reads: @RETURN_VALUE first, then each parameter with
     ' its OLE DB direction (1 in, 2 in/out, 3 out, 4 return value) and its SqlDbType; no rows for a
     ' procedure that does not exist.
     Private Const ProcedureParamsQuery As String =
-        "SELECT '@RETURN_VALUE' AS PARAMETER_NAME, CAST(4 AS SIGNED) AS PARAMETER_TYPE, CAST(8 AS SIGNED) AS MANAGED_DATA_TYPE, " &
-        "NULL AS CHARACTER_MAXIMUM_LENGTH, CAST(10 AS SIGNED) AS NUMERIC_PRECISION, CAST(0 AS SIGNED) AS NUMERIC_SCALE, 0 AS ORDINAL_POSITION " &
+        "SELECT '@RETURN_VALUE' AS PARAMETER_NAME, 4 AS PARAMETER_TYPE, 8 AS MANAGED_DATA_TYPE, " &
+        "NULL AS CHARACTER_MAXIMUM_LENGTH, 10 AS NUMERIC_PRECISION, 0 AS NUMERIC_SCALE, 0 AS ORDINAL_POSITION " &
         "FROM information_schema.ROUTINES WHERE ROUTINE_SCHEMA = DATABASE() AND ROUTINE_TYPE = 'PROCEDURE' AND ROUTINE_NAME = @procedure_name " &
         "UNION ALL SELECT CONCAT('@', PARAMETER_NAME), CASE PARAMETER_MODE WHEN 'IN' THEN 1 WHEN 'INOUT' THEN 2 ELSE 3 END, " &
         "CASE WHEN DATA_TYPE IN ('int', 'mediumint') THEN 8 WHEN DATA_TYPE = 'bigint' THEN 0 WHEN DATA_TYPE IN ('smallint', 'tinyint') THEN 16 " &
