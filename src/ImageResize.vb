@@ -105,6 +105,7 @@ Public Class ImageResize
         ' FromFile sits outside the Try, so a missing or unreadable original throws to the caller
         ' instead of returning False. The file stays locked until img is disposed.
         Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(IO.Path.Combine(sPhysicalPath_orig, sOrgFileName))
+        Dim setHeight As Integer = ThumbNailSize.Height
         Try
             'check for image rotation
             If rotateFlipVertical = True Then
@@ -125,9 +126,10 @@ Public Class ImageResize
                 Dim prct As Double = ThumbNailSize.Width / img.Width
                 HttpContext.Current.Trace.Write("generateThumbnail", "widthpct=" & prct)
                 height = CInt(img.Height * prct)
-                ' Writes the prorated height back into the field, so later calls on this instance
-                ' reuse it instead of prorating again. For example, Width 150 and a 600x400
-                ' original give a ratio of 0.25 and a height of 100.
+                ' Writes the prorated height into the field for the drawing, the watermark and the
+                ' fallback below; Finally puts the set height back, so the next image is prorated
+                ' again. For example, Width 150 and a 600x400 original give a ratio of 0.25 and a
+                ' height of 100.
                 ThumbNailSize.Height = height
             End If
             HttpContext.Current.Trace.Write("generateThumbnail", "width=" & ThumbNailSize.Width & ", height=" & height)
@@ -166,13 +168,16 @@ Public Class ImageResize
                     ' including a height written back above.
                     thumbnail = img.GetThumbnailImage(Me.ThumbNailSize.Width, Me.ThumbNailSize.Height, Nothing, Nothing)
                     thumbnail.Save(IO.Path.Combine(sPhysicalPath_thumb, sThumbNailFileName), oFormat)
+                    thumbnail.Dispose()
                     Return True
                 Catch ex2 As Exception
-                    HttpContext.Current.Trace.Warn("GenerateThumbNail", "Error2: " & ex.Message & "; file=" & sOrgFileName & "; " & ex.StackTrace)
+                    HttpContext.Current.Trace.Warn("GenerateThumbNail", "Error2: " & ex2.Message & "; file=" & sOrgFileName & "; " & ex2.StackTrace)
                     Return False
                 End Try
             End If
         Finally
+            ThumbNailSize.Height = setHeight
+            If Not img Is Nothing Then img.Dispose()
         End Try
         Return False
     End Function
@@ -257,9 +262,9 @@ Public Class ImageResize
         'create brush and fill in color
         If AddAlpha = True Then
             ' 150 of 255 makes the text about 59% opaque.
-            oText = New SolidBrush(Color.FromArgb(150, Color.White))
+            oText = New SolidBrush(Color.FromArgb(150, OverlayColor))
         Else
-            oText = New SolidBrush(Color.White)
+            oText = New SolidBrush(OverlayColor)
         End If
 
         ' Places vertical text in a strip at the right edge. For example, width 150 and a font
@@ -278,10 +283,13 @@ Public Class ImageResize
             End If
             'shadow the text slightly
             oGraphic.DrawString(OverlayText, OverlayFont, shadowBrush, x - 1, y - 1, strFormat)
+            shadowBrush.Dispose()
         End If
 
         'write text out to graphic object
         oGraphic.DrawString(OverlayText, OverlayFont, oText, x, y, strFormat)
+        oText.Dispose()
+        strFormat.Dispose()
     End Sub
 #End Region
 
@@ -300,9 +308,10 @@ Public Class ImageResize
         End If
         Dim image_info As New IO.FileInfo(full_imagename)
         If image_info.Exists Then
+            Dim imgOld As System.Drawing.Image = Nothing
             Try
                 '1 - set up
-                Dim imgOld As System.Drawing.Image = System.Drawing.Image.FromFile(full_imagename)
+                imgOld = System.Drawing.Image.FromFile(full_imagename)
                 If rotate_flipVertical = True Then
                     imgOld.RotateFlip(Drawing.RotateFlipType.Rotate180FlipNone)
                 ElseIf rotate_clockwise Then
@@ -348,6 +357,7 @@ Public Class ImageResize
                 bOK = True
             Catch ex As Exception
                 HttpContext.Current.Trace.Warn("rotateImage", "file=" & full_imagename & ", ERROR: " & ex.Message & "; " & ex.StackTrace)
+                If Not imgOld Is Nothing Then imgOld.Dispose()
             End Try
         End If
         Return bOK

@@ -75,6 +75,7 @@ Public Class DataUtil
 
         Catch ex As Exception
             strError = ex.ToString
+            CloseConnection()
         End Try
         Return drObj
     End Function
@@ -111,6 +112,7 @@ Public Class DataUtil
         Catch ex As Exception
             strError = ex.ToString
         End Try
+        CloseConnection()
         Return Nothing
     End Function
     Public Function ExecOutput(ByVal strQry As String, Optional ByVal strOutput As String = "", Optional ByRef strError As String = "") As String
@@ -172,6 +174,8 @@ Public Class DataUtil
         Catch ex As Exception
             strError = ex.ToString
             Return False
+        Finally
+            CloseConnection()
         End Try
     End Function
     Public Property Provider()
@@ -206,6 +210,7 @@ Public Class DataUtil
 
         Catch ex As Exception
             strError = ex.ToString
+            CloseConnection()
         End Try
         Return drObj
     End Function
@@ -253,6 +258,7 @@ Public Class DataUtil
 
         Catch ex As Exception
             strError = ex.ToString
+            CloseConnection()
         End Try
         Return drObj
     End Function
@@ -336,7 +342,7 @@ Public Class DataUtil
 
         CloseConnection()
     End Function
-    Public Function ExecuteQuery(ByVal qry As String, Optional ByVal strError As String = "") As Boolean
+    Public Function ExecuteQuery(ByVal qry As String, Optional ByRef strError As String = "") As Boolean
         ExecuteQuery = ExecuteQueryData(qry, strError)
     End Function
     Public Function ExecuteSPDataset(ByVal strQry As String, ByVal strTable As String, Optional ByVal aWork As ArrayList = Nothing, Optional ByRef strError As String = "") As DataSet
@@ -376,6 +382,7 @@ Public Class DataUtil
         Catch ex As Exception
             strError = ex.ToString
         End Try
+        CloseConnection()
         Return Nothing
     End Function
     Private Function IsCurrency(ByVal value As Object) As Boolean
@@ -402,6 +409,7 @@ Public Class DataUtil
 
             DataObj = New SqlDataAdapter(strQry, conObj)
             DataObj.Fill(dsObj, strTblName)
+            CloseConnection()
             Return dsObj
         Catch ex As Exception
             strError = ex.ToString
@@ -410,7 +418,7 @@ Public Class DataUtil
         CloseConnection()
         Return Nothing
     End Function
-    Function GetValueDataSet(ByVal qry As String, ByVal tablename As String, Optional ByVal qrytype As String = "", Optional ByVal strError As String = "") As DataSet
+    Function GetValueDataSet(ByVal qry As String, ByVal tablename As String, Optional ByVal qrytype As String = "", Optional ByRef strError As String = "") As DataSet
         GetValueDataSet = GetDataSetQry(qry, tablename, qrytype, strError)
     End Function
     Public Sub CloseConnection()
@@ -507,6 +515,7 @@ Public Class DataUtil
             SendMailBCC = False
         End Try
 
+        mObj.Dispose()
         myAtt = Nothing
         mObj = Nothing
         myMail = Nothing
@@ -572,6 +581,7 @@ Public Class DataUtil
             SendMail = False
         End Try
 
+        mObj.Dispose()
         myAtt = Nothing
         mObj = Nothing
         Return SendMail
@@ -829,7 +839,7 @@ Public Class DataUtil
                 If lParams(i).Direction = ParameterDirection.Output Then strOutput = "  - OUT" Else If lParams(i).Direction = ParameterDirection.InputOutput Then strOutput = "  - IN/OUT"
                 HttpContext.Current.Trace.Warn(lParams(i).ParameterName, NotNull(lParams(i).Value) & strOutput)
             Next
-        Else
+        ElseIf alist IsNot Nothing Then
             For i = 0 To alist.Count - 1
                 HttpContext.Current.Trace.Warn(i, NotNull(alist(i)))
             Next

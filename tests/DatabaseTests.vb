@@ -100,6 +100,16 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub ConnectionsGoBackToThePool()
+        Dim err As String = ""
+        Dim onePooled As New DataUtil With {.Provider = du.sProvider & ";Max Pool Size=1;Connect Timeout=3"}
+        For i As Integer = 1 To 2
+            Assert.NotNull(onePooled.GetDataSetQry("SELECT name FROM people", "t", , err))
+            Assert.True(onePooled.ExecSP("UPDATE people SET age = age + 1", err), err)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub FailuresReachTheCaller()
         Dim err As String = ""
         Assert.Null(du.GetDataReader("SELECT * FROM no_such_table", err))

@@ -29,7 +29,7 @@ Public Class ImageResizeTests
         Assert.True(resizer.GenerateThumbNail(folder, thumbs, "a.jpg", "prorated.jpg", Imaging.ImageFormat.Jpeg))
         Assert.Equal(New Size(150, 100), SizeOf(Path.Combine(thumbs, "prorated.jpg")))
 
-        resizer = New ImageResize With {.Thumbnail_size = New Size(150, 0)}
+        ' The same resizer prorates the next image again, here turned to portrait.
         Assert.True(resizer.GenerateThumbNail(folder, thumbs, "a.jpg", "turned.jpg", Imaging.ImageFormat.Jpeg, True))
         Assert.Equal(New Size(150, 225), SizeOf(Path.Combine(thumbs, "turned.jpg")))
 
