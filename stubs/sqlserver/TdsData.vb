@@ -8,7 +8,8 @@ Public Class TdsWriter
 
     ' SQL_Latin1_General_CP1_CI_AS: code page 1252, the collation of every character value sent.
     Public Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
-    Private Shared ReadOnly BaseDate As New Date(1900, 1, 1)
+    ' Day 0 of SQL Server's datetime.
+    Public Shared ReadOnly BaseDate As New Date(1900, 1, 1)
 
     Public Sub New()
         MyBase.New(New MemoryStream(), Encoding.Unicode)
@@ -153,8 +154,8 @@ Public Class TdsReader
                     Case &H6D : Return If(length = 4, CDbl(ReadSingle()), ReadDouble())
                     Case &H6E : Return If(length = 4, ReadInt32(), (CLng(ReadInt32()) << 32) Or ReadUInt32()) / 10000D
                     Case &H6F
-                        If length = 4 Then Return New Date(1900, 1, 1).AddDays(ReadUInt16()).AddMinutes(ReadUInt16())
-                        Return New Date(1900, 1, 1).AddDays(ReadInt32()).AddMilliseconds(Math.Round(ReadUInt32() / 0.3))
+                        If length = 4 Then Return TdsWriter.BaseDate.AddDays(ReadUInt16()).AddMinutes(ReadUInt16())
+                        Return TdsWriter.BaseDate.AddDays(ReadInt32()).AddMilliseconds(Math.Round(ReadUInt32() / 0.3))
                     Case Else
                         Select Case length
                             Case 1 : Return CShort(ReadByte())

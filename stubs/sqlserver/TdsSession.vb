@@ -147,11 +147,11 @@ Public Class TdsSession
     End Function
 
     Private Shared Sub EnvChange(ByVal reply As TdsWriter, ByVal type As Byte, ByVal newValue As String, ByVal oldValue As String)
-        reply.Write(CByte(&HE3))
-        reply.Write(CUShort(3 + 2 * (newValue.Length + oldValue.Length)))
-        reply.Write(type)
-        reply.BVarChar(newValue)
-        reply.BVarChar(oldValue)
+        Dim body As New TdsWriter()
+        body.Write(type)
+        body.BVarChar(newValue)
+        body.BVarChar(oldValue)
+        reply.Token(&HE3, body)
     End Sub
 #End Region
 
