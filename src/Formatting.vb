@@ -13,10 +13,8 @@ Public Class Formatting
     ''' 'it''s'.
     ''' </summary>
     Private Function ConvertQuotes(ByVal strWork) As String
-        Dim cleaned As String = ""
         strWork = Strings.Replace(strWork, "'", "''")
-        cleaned = "'" & strWork & "'"
-        Return cleaned
+        Return "'" & strWork & "'"
     End Function
     ''' <summary>
     ''' DBNull and zero-length values both give DefaultIfNull, which comes back as a String.
@@ -335,11 +333,9 @@ Public Class Formatting
     ''' Text that IsDate rejects gives DBNull instead of an error.
     ''' </summary>
     Public Shared Function getDbDate(ByVal tmp As Object) As Object
-        Dim i As Integer = 0
         Try
             If IsDate(tmp) Then
-                Dim d As Date = Convert.ToDateTime(tmp)
-                Return d
+                Return Convert.ToDateTime(tmp)
             Else
                 Return System.DBNull.Value
             End If

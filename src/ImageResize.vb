@@ -341,7 +341,6 @@ Public Class ImageResize
                 ElseIf full_imagename.IndexOf(".bmp") > 0 Then
                     oFormat = Imaging.ImageFormat.Bmp
                 End If
-                Dim new_filename As String = Replace(full_imagename, ".", "r" & Now.Millisecond & ".")
                 'release the source file before overwriting it
                 imgOld.Dispose()
                 imgOld = Nothing
@@ -375,10 +374,9 @@ Public Class ImageResize
         Dim sOrgImage_withSuffix As String
 
         For ip As Integer = 0 To aOrig.Count - 1
-            sOrgImage_withSuffix = CType(aOrig(ip), String)
             ' Replace inserts the suffix before every dot. For example, "photo.jpg" with "_t"
             ' becomes "photo_t.jpg", and "a.b.jpg" becomes "a_t.b_t.jpg".
-            sOrgImage_withSuffix = Replace(CType(aOrig(ip), String), ".", thumb_suffix & ".")
+            sOrgImage_withSuffix = Replace(aOrig(ip), ".", thumb_suffix & ".")
             ' The comparison ignores case. An empty list always gives False.
             If LCase(thumbName) = LCase(sOrgImage_withSuffix) Then
                 'thumbnail matches at least 1 original image

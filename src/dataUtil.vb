@@ -83,7 +83,6 @@ Public Class DataUtil
         Dim dsObj As DataSet
         Dim Command As SqlCommand
         Dim DataObj As SqlDataAdapter
-        Dim strTable As String = ""
         Dim i As Integer
         strError = ""
 
@@ -149,7 +148,6 @@ Public Class DataUtil
     End Function
     Public Function ExecSP(ByVal strQry As String, Optional ByRef strError As String = "") As Boolean
         Dim cmdObj As SqlCommand
-        Dim drObj As SqlDataReader = Nothing
         Dim i As Integer
 
         Try
@@ -297,7 +295,6 @@ Public Class DataUtil
     End Function
     Private Function ExecuteSPData(ByVal StrQry As String, Optional ByVal awork As ArrayList = Nothing, Optional ByRef strError As String = "") As Boolean
         Dim StrObj As SqlCommand
-        Dim intRowsAffected As Integer
         Dim i As Integer
 
         ExecuteSPData = False
@@ -314,7 +311,7 @@ Public Class DataUtil
                 Next
             End If
 
-            intRowsAffected = StrObj.ExecuteNonQuery()
+            StrObj.ExecuteNonQuery()
 
             ExecuteSPData = True
         Catch ex As Exception
@@ -325,7 +322,6 @@ Public Class DataUtil
     End Function
     Private Function ExecuteQueryData(ByVal StrQry As String, Optional ByRef strError As String = "") As Boolean
         Dim StrObj As SqlCommand
-        Dim intRowsAffected As Integer
 
         ExecuteQueryData = False
         Try
@@ -333,7 +329,7 @@ Public Class DataUtil
 
             StrObj = New SqlCommand(StrQry, conObj)
             StrObj.CommandTimeout = 60
-            intRowsAffected = StrObj.ExecuteNonQuery()
+            StrObj.ExecuteNonQuery()
 
             ExecuteQueryData = True
         Catch ex As Exception
@@ -478,7 +474,6 @@ Public Class DataUtil
 
 
             ' set up email client using the web.config file
-            Dim oContext As HttpContext = HttpContext.Current
             smtpLoc = System.Configuration.ConfigurationManager.AppSettings("SMTPIP")
             If smtpLoc = "" Then smtpLoc = "localhost"
 
@@ -528,7 +523,6 @@ Public Class DataUtil
         Dim i As Integer
         Dim smtpLoc As String
         Dim myMail As Net.Mail.SmtpClient
-        Dim context As HttpContext
 
 
         SendMail = False
@@ -537,7 +531,7 @@ Public Class DataUtil
 
         ' build array of sendto addresses and add to Mail object
         If InStr(strTo, ";") <> 0 Then
-            aTo = strTo.Split(CType(";", Char))
+            aTo = strTo.Split(";"c)
             For i = 0 To aTo.GetUpperBound(0)
                 If Len(Trim(aTo(i))) > 0 Then mObj.To.Add(aTo(i))
             Next i
@@ -549,7 +543,6 @@ Public Class DataUtil
         mObj.Body = strBody
 
         ' set up email client using the web.config file
-        context = HttpContext.Current
         myMail = New Net.Mail.SmtpClient
         smtpLoc = System.Configuration.ConfigurationManager.AppSettings("SMTPIP")
         If smtpLoc = "" Then smtpLoc = "localhost"
@@ -789,13 +782,11 @@ Public Class DataUtil
         CloseConnection()
     End Function
     Public Function GetDataOutput(ByVal strSP As String, ByVal strOutput As String, Optional ByVal aWork As ArrayList = Nothing, Optional ByRef strError As String = "") As String
-        Dim ds As DataSet
         Dim value As String = ""
 
         Try
             value = ExecuteSPOutput(strSP, aWork, strOutput, strError)
         Catch ex As Exception
-            ds = Nothing
             strError += " EXCEPTION: " & ex.ToString
         End Try
 
