@@ -246,8 +246,8 @@ Public Class Formatting
     ''' Returns -1 both when the file is missing and when it cannot be read as an image.
     ''' </summary>
     Public Shared Function ImageWidth(ByVal fullpath_of_file As String) As Integer
-        Dim i As New FileInfo(fullpath_of_file)
-        If Not i.Exists Then
+        Dim f As New FileInfo(fullpath_of_file)
+        If Not f.Exists Then
             Return -1
         End If
         Try

@@ -5,7 +5,7 @@ Public Class ImageResize
     Private bWatermark As Boolean
     Private ThumbNail_watermark As String
     Private WatermarkImage As String
-    Private ThumbNailName As String
+    Private ThumbNailSuffix As String
     Private ThumbNailSize As Size
 
     Public Property UseWatermark() As Boolean
@@ -28,10 +28,10 @@ Public Class ImageResize
 
     Public Property Thumbnail_suffix() As String
         Get
-            Return ThumbNailName
+            Return ThumbNailSuffix
         End Get
         Set(ByVal value As String)
-            ThumbNailName = value
+            ThumbNailSuffix = value
         End Set
     End Property
 

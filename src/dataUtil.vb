@@ -294,24 +294,24 @@ Public Class DataUtil
         Return dbValue
     End Function
     Private Function ExecuteSPData(ByVal StrQry As String, Optional ByVal awork As ArrayList = Nothing, Optional ByRef strError As String = "") As Boolean
-        Dim StrObj As SqlCommand
+        Dim cmdObj As SqlCommand
         Dim i As Integer
 
         ExecuteSPData = False
         Try
             OpenConnection()
-            StrObj = New SqlCommand(StrQry, conObj)
-            StrObj.CommandTimeout = 60
-            StrObj.CommandType = CommandType.StoredProcedure
-            SqlCommandBuilder.DeriveParameters(StrObj)
+            cmdObj = New SqlCommand(StrQry, conObj)
+            cmdObj.CommandTimeout = 60
+            cmdObj.CommandType = CommandType.StoredProcedure
+            SqlCommandBuilder.DeriveParameters(cmdObj)
 
             If awork IsNot Nothing Then
                 For i = 0 To awork.Count - 1
-                    StrObj.Parameters.Item(i + 1).Value = awork.Item(i)
+                    cmdObj.Parameters.Item(i + 1).Value = awork.Item(i)
                 Next
             End If
 
-            StrObj.ExecuteNonQuery()
+            cmdObj.ExecuteNonQuery()
 
             ExecuteSPData = True
         Catch ex As Exception
@@ -321,15 +321,15 @@ Public Class DataUtil
         CloseConnection()
     End Function
     Private Function ExecuteQueryData(ByVal StrQry As String, Optional ByRef strError As String = "") As Boolean
-        Dim StrObj As SqlCommand
+        Dim cmdObj As SqlCommand
 
         ExecuteQueryData = False
         Try
             OpenConnection()
 
-            StrObj = New SqlCommand(StrQry, conObj)
-            StrObj.CommandTimeout = 60
-            StrObj.ExecuteNonQuery()
+            cmdObj = New SqlCommand(StrQry, conObj)
+            cmdObj.CommandTimeout = 60
+            cmdObj.ExecuteNonQuery()
 
             ExecuteQueryData = True
         Catch ex As Exception
@@ -342,7 +342,7 @@ Public Class DataUtil
         ExecuteQuery = ExecuteQueryData(qry, strError)
     End Function
     Public Function ExecuteSPDataset(ByVal strQry As String, ByVal strTable As String, Optional ByVal aWork As ArrayList = Nothing, Optional ByRef strError As String = "") As DataSet
-        Dim StrObj As SqlDataAdapter
+        Dim DataObj As SqlDataAdapter
         Dim dsObj As DataSet
         Dim i As Integer
         Dim strValue As String
@@ -365,13 +365,13 @@ Public Class DataUtil
             End If
             strQry = strQry & " " & strSQLValue
 
-            StrObj = New SqlDataAdapter(strQry, conObj)
+            DataObj = New SqlDataAdapter(strQry, conObj)
             If aWork IsNot Nothing Then
                 For i = 0 To aWork.Count - 1
-                    StrObj.SelectCommand.Parameters.AddWithValue("@p" & i, If(aWork(i), DBNull.Value))
+                    DataObj.SelectCommand.Parameters.AddWithValue("@p" & i, If(aWork(i), DBNull.Value))
                 Next
             End If
-            StrObj.Fill(dsObj, strTable)
+            DataObj.Fill(dsObj, strTable)
 
             CloseConnection()
             Return dsObj
